@@ -122,6 +122,7 @@ Public Class SmartLicenseManager
             ShowDeactivateTimer.Interval = 10000
             ShowDeactivateTimer.Start()
         End If
+        Return licInfoColection.Count > 0
     End Function
 
     Private ShowDeactivateTimer As System.Windows.Forms.Timer = New System.Windows.Forms.Timer
